@@ -1,0 +1,400 @@
+Imports System.Net
+Imports System.IO
+Imports System.Text
+Imports System.Collections.Specialized
+Imports System.ComponentModel
+Imports System.Security.Cryptography
+
+Public Class HttpTPeaks
+
+    Private ReadOnly Uploadfile As String
+    Private ReadOnly sAccess_token As String = ""
+    Private ReadOnly sRefresh_token As String = ""
+    Private ReadOnly sExpires_in As String = ""
+
+    Private iStatus As Integer = 0
+    Private iTimeOut As Integer = 90
+    Const sInitAuthorizationUrl As String = "https://oauth.trainingpeaks.com/OAuth/Authorize"
+    Const sAuthorizationUrl As String = "https://oauth.trainingpeaks.com/oauth/token"
+    Const sUploadURL As String = "https://api.trainingpeaks.com/v3/file"
+    Const sClientID As String = "YOUR_CLIENT_ID"
+    Const sClientSecret As String = "YOUR_CLIENT_SECRET"
+
+
+    Public ReadOnly Property AccessToken As String
+        Get
+            Return sAccess_token
+        End Get
+    End Property
+
+
+    Public Sub New(pUploadfile As String, ByRef pRet As Integer)
+        Dim iStatus As Integer
+        Dim sResult As String = ""
+        Dim postdata As New System.Collections.Specialized.NameValueCollection
+        Dim KeyValue As String()
+        Dim fileStream As FileStream = Nothing
+        Dim cryptoStream As CryptoStream = Nothing
+        Dim streamReader As StreamReader = Nothing
+        Dim des As New System.Security.Cryptography.DESCryptoServiceProvider
+
+        pRet = 0
+        Uploadfile = pUploadfile
+        des.Key = System.Text.Encoding.ASCII.GetBytes("CHANGEME")
+        des.IV = System.Text.Encoding.ASCII.GetBytes("12345678")
+
+        '******************************************************
+        'Zugangsdaten vorhanden ?
+        If File.Exists(My.Application.Info.DirectoryPath & "\trainingpeaks.cred") Then
+            '******************************************************
+            'Zugangsdaten vorhanden
+
+            Try
+                fileStream = New FileStream(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", FileMode.Open)
+                cryptoStream = New CryptoStream(fileStream, des.CreateDecryptor(), CryptoStreamMode.Read)
+                streamReader = New StreamReader(cryptoStream)
+
+                sRefresh_token = streamReader.ReadLine()
+                sAccess_token = streamReader.ReadLine()
+                sExpires_in = streamReader.ReadLine()
+
+            Catch ex As Exception
+            Finally
+                Try
+                    If streamReader IsNot Nothing Then
+                        streamReader.Close()
+                    End If
+                Catch ex As Exception
+                    streamReader = Nothing
+                End Try
+                Try
+                    If cryptoStream IsNot Nothing Then
+                        cryptoStream.Close()
+                    End If
+                Catch ex As Exception
+                    cryptoStream = Nothing
+                End Try
+                Try
+                    If fileStream IsNot Nothing Then
+                        fileStream.Close()
+                    End If
+                Catch ex As Exception
+                    fileStream = Nothing
+                End Try
+            End Try
+
+            '**********************************************************************************
+            'Prüfen, ob Access Token aktualisiert werden muß
+            If sRefresh_token = "" Then
+                pRet = 148
+                Exit Sub
+            End If
+
+            iStatus = 0
+            sResult = ""
+            postdata.Clear()
+            postdata("client_id") = sClientID
+            postdata("client_secret") = sClientSecret
+            postdata("refresh_token") = sRefresh_token
+            postdata("grant_type") = "refresh_token"
+
+            sResult = GetResponseFromURL_POST(sAuthorizationUrl, postdata, False, iStatus)
+
+            If iStatus = 200 Then
+                sResult = sResult.Replace(Chr(34), "")
+                sResult = sResult.Replace(Chr(123), "")
+                sResult = sResult.Replace(Chr(125), "")
+                Dim Result_array As String() = sResult.Split(Chr(44))
+                For Each wert As String In Result_array
+                    KeyValue = wert.Split(Chr(58))
+                    Select Case KeyValue(0)
+                        Case "refresh_token"
+                            sRefresh_token = KeyValue(1)
+                        Case "access_token"
+                            sAccess_token = KeyValue(1)
+                        Case "expires_in"
+                            sExpires_in = KeyValue(1)
+                    End Select
+                Next wert
+
+                Try
+                    fileStream = New FileStream(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", FileMode.Create)
+                    cryptoStream = New CryptoStream(fileStream, des.CreateEncryptor(), CryptoStreamMode.Write)
+                    Dim streamWriter As New StreamWriter(cryptoStream)
+
+                    streamWriter.WriteLine(sRefresh_token)
+                    streamWriter.WriteLine(sAccess_token)
+                    streamWriter.WriteLine(sExpires_in)
+
+                    streamWriter.Close()
+                    cryptoStream.Close()
+                    fileStream.Close()
+
+                Catch ex As Exception
+                    pRet = 304
+                End Try
+            Else
+                pRet = 147
+                Exit Sub
+            End If
+            '********************************************************************+
+        End If
+
+        '******************************************************
+        'Sonst TrainingPeaks anmelden und Zugriff bestätigen
+
+        If sAccess_token = "" Then
+            Dim _httpListener As Net.HttpListener
+            If Not IsSetURLACL("http://localhost:32223/token_exchange_tp/") Then
+                Try
+                    Add_URLACL("http://localhost:32223/token_exchange_tp/", Environment.UserDomainName, Environment.UserName)
+                Catch ex As Exception
+                End Try
+            End If
+            _httpListener = New Net.HttpListener()
+            _httpListener.Prefixes.Add("http://localhost:32223/token_exchange_tp/")
+            Try
+                _httpListener.Start()
+            Catch ex As Exception
+                My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " " & "TPeaksInit failed " & ex.Message & vbNewLine, True)
+                pRet = 143
+                _httpListener.Close()
+                Exit Sub
+            End Try
+            Try
+                'Browseraufruf: Einloggen + App registrieren, um Authentifizierungs-Code zu erhalten
+                Dim sAuthorizationRequestUrl As String = $"https://oauth.trainingpeaks.com/OAuth/Authorize?client_id={sClientID}&redirect_uri={"http://localhost:32223/token_exchange_tp/"}&response_type=code&approval_prompt=force&scope=file:write"
+                System.Diagnostics.Process.Start(sAuthorizationRequestUrl)
+
+                Dim _httpListenerContext As Net.HttpListenerContext
+                Dim _httpListenerRequest As System.Net.HttpListenerRequest
+                Dim _httpListenerResponse As Net.HttpListenerResponse = Nothing
+                Dim sAuthorization_Code As String = ""
+                Dim sMessageForUser As String
+
+                _httpListenerContext = _httpListener.GetContext()
+                'Authentifizierungs-Code per Get Parameter lesen und Benutzer anzeigen
+                _httpListenerRequest = _httpListenerContext.Request
+                If _httpListenerRequest.Url.Query.ToLower.Contains("error=access_denied") Then
+                    sMessageForUser = "<HTML><HEAD><TITLE>Fit File Repair Tool</TITLE></HEAD><BODY style='font-family: Tahoma,Arial,sans-serif; font-size: 13px;'><br />" _
+                        & "&nbsp;&nbsp;Sorry, the application 'Fit File Repair Tool' could <strong>not registered</strong> in your TrainingPeaks profile.</BODY></HTML>"
+                    ShowUserMessage(sMessageForUser, _httpListenerContext)
+                    pRet = 146
+                    Exit Sub
+                End If
+                Dim idx As Integer = -1
+                idx = _httpListenerRequest.Url.Query.ToLower().IndexOf("code=")
+                If idx > -1 Then
+                    '***********************************************************************************
+                    sAuthorization_Code = _httpListenerRequest.Url.Query.Substring(idx + 5)
+                    sMessageForUser = "<HTML><HEAD><TITLE>Fit File Repair Tool</TITLE></HEAD><BODY style='font-family: Tahoma,Arial,sans-serif; font-size: 13px;'><br />" _
+                             & "&nbsp;&nbsp;Thank you. The application 'Fit File Repair Tool' is now <strong>registered</strong> in your TrainingPeaks profile.</BODY></HTML>"
+                    ShowUserMessage(sMessageForUser, _httpListenerContext)
+                    _httpListener.Stop()
+                    _httpListenerRequest = Nothing
+                    _httpListenerContext = Nothing
+                    _httpListener.Close()
+                    '***********************************************************************************
+                    'Authentifizierungs-Code in Access Token umwandeln
+
+                    iStatus = 0
+                    sResult = ""
+                    postdata.Clear()
+                    postdata("client_id") = sClientID
+                    postdata("grant_type") = "authorization_code"
+                    postdata("code") = System.Web.HttpUtility.UrlDecode(sAuthorization_Code)
+                    postdata("redirect_uri") = "http://localhost:32223/token_exchange_tp/"
+                    postdata("client_secret") = sClientSecret
+
+                    sResult = GetResponseFromURL_POST(sAuthorizationUrl, postdata, False, iStatus)
+
+                    If iStatus = 200 Then
+                        sResult = sResult.Replace(Chr(34), "")
+                        sResult = sResult.Replace(Chr(123), "")
+                        sResult = sResult.Replace(Chr(125), "")
+                        Dim Result_array As String() = sResult.Split(Chr(44))
+                        For Each wert As String In Result_array
+                            KeyValue = wert.Split(Chr(58))
+                            Select Case KeyValue(0)
+                                Case "refresh_token"
+                                    sRefresh_token = KeyValue(1)
+                                Case "access_token"
+                                    sAccess_token = KeyValue(1)
+                                Case "expires_in"
+                                    sExpires_in = KeyValue(1)
+                            End Select
+                        Next wert
+
+                        Try
+                            fileStream = New FileStream(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", FileMode.Create)
+                            cryptoStream = New CryptoStream(fileStream, des.CreateEncryptor(), CryptoStreamMode.Write)
+                            Dim streamWriter As New StreamWriter(cryptoStream)
+
+                            streamWriter.WriteLine(sRefresh_token)
+                            streamWriter.WriteLine(sAccess_token)
+                            streamWriter.WriteLine(sExpires_in)
+
+                            streamWriter.Close()
+                            cryptoStream.Close()
+                            fileStream.Close()
+
+                        Catch ex As Exception
+                            pRet = 304
+                        End Try
+                    Else
+                        pRet = 144
+                    End If
+                End If
+
+            Catch ex As Exception
+                My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " " & "Error in httpTPeaks.vb:New: " & ex.Message & vbNewLine, True)
+                If Not IsNothing(_httpListener) AndAlso _httpListener.IsListening Then
+                    _httpListener.Close()
+                End If
+                pRet = 144
+            End Try
+            '**************************************************
+            '  Ende: Browser Anmelden + Zugriff bestätigen
+        End If
+    End Sub
+
+    Function GetResponseFromURL_POST_asynchron(pUrl As String, pParameter As NameValueCollection, pSetAccessToken As Boolean) As Integer
+        Dim iTimeCount As Integer
+        Dim _url As Uri
+
+        iStatus = 0
+        Using _webClient = New WebClient
+            AddHandler _webClient.UploadValuesCompleted, AddressOf OnUploadValuesCompleted
+            If pSetAccessToken Then
+                _webClient.Headers.Add("Authorization", "Bearer " & AccessToken)
+            End If
+            Try
+                _url = New Uri(pUrl)
+                _webClient.UploadValuesAsync(_url, "POST", pParameter)
+            Catch ex As System.Net.WebException
+                If ex.Message.Contains("(422)") Then
+                    iStatus = 301
+                End If
+            Catch ex As Exception
+                My.Computer.FileSystem.WriteAllText(Module1.sLogdatei, Now.ToString & " " & "Error in httpTPeaks.vb:GetResponseFromURL_POST: " & ex.Message & vbNewLine, True)
+                iStatus = 0
+            End Try
+        End Using
+        '****************************************************************
+        'Auf Upload-Response warten (max. für iTimeout Sekunden)
+        With Me
+            For iTimeCount = 1 To iTimeOut
+                If iStatus > 0 Then Exit For
+                Threading.Thread.Sleep(1000)
+            Next
+        End With
+        If iTimeCount >= iTimeOut Then
+            iStatus = 149
+        End If
+
+        Return iStatus
+    End Function
+
+    Function GetResponseFromURL_POST(pUrl As String, pParameter As NameValueCollection, pSetAccessToken As Boolean, ByRef pStatus As Integer) As String
+        Dim _byteResponse As Byte() = Nothing
+        Dim sResult As String = ""
+
+        pStatus = 200
+        Using _webClient = New WebClient
+            If pSetAccessToken Then
+                _webClient.Headers.Add("Authorization", "Bearer " & AccessToken)
+            End If
+            Try
+                _byteResponse = _webClient.UploadValues(pUrl, "POST", pParameter)
+                sResult = Encoding.Default.GetString(_byteResponse)
+            Catch ex As Net.WebException
+                If ex.Message.Contains("(422)") Then
+                    pStatus = 301
+                End If
+            Catch ex As Exception
+                My.Computer.FileSystem.WriteAllText(Module1.sLogdatei, Now.ToString & " " & "Error in httpTPeaks.vb:GetResponseFromURL_POST: " & ex.Message & vbNewLine, True)
+                pStatus = 0
+            End Try
+        End Using
+        Return sResult
+    End Function
+    Sub OnUploadValuesCompleted(sender As Object, e As AsyncCompletedEventArgs)
+        Dim _webClient As WebClient = DirectCast(e.UserState, WebClient)
+
+        If e.Cancelled Then
+            iStatus = 120
+        Else
+            If e.Error IsNot Nothing Then
+                If e.Error.Message.Contains("(422)") Then
+                    iStatus = 301
+                Else
+                    iStatus = 120
+                End If
+            Else
+                iStatus = 200
+            End If
+        End If
+    End Sub
+
+    Sub ShowUserMessage(ByVal pMessageForUser As String, ByVal pContext As System.Net.HttpListenerContext)
+        Try
+            Dim _httpListenerResponse As HttpListenerResponse = pContext.Response
+            Dim _buffer As Byte() = Encoding.UTF8.GetBytes(pMessageForUser)
+            _httpListenerResponse.ContentLength64 = _buffer.Length
+            Dim _output As Stream = _httpListenerResponse.OutputStream
+            _output.Write(_buffer, 0, _buffer.Length)
+            _output.Close()
+            Threading.Thread.Sleep(3000)
+            _httpListenerResponse.Close()
+        Catch ex As Exception
+            My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " " & "Error in httpTPeaks.vb:ShowUserMessage: " & ex.Message & vbNewLine, True)
+        End Try
+    End Sub
+
+    Function fileupload(pAktivitaetsName As String) As Integer
+        Dim _postData As NameValueCollection = New NameValueCollection()
+        Dim status As Integer
+        Dim iUploadError As Integer = 0
+
+        Dim base64File As String
+        Dim byteFile As Byte()
+
+        If File.Exists(My.Application.Info.DirectoryPath & "\" & Uploadfile) Then
+            Try
+                byteFile = File.ReadAllBytes(My.Application.Info.DirectoryPath & "\" & Uploadfile)
+            Catch ex As Exception
+                My.Computer.FileSystem.WriteAllText(Module1.sLogdatei, Now.ToString & " " & "Error in httpTPeaks.vb:fileupload File.ReadAllBytes: " & ex.Message & vbNewLine, True)
+                Return 102
+            End Try
+            Try
+                base64File = Convert.ToBase64String(byteFile)
+            Catch ex As Exception
+                My.Computer.FileSystem.WriteAllText(Module1.sLogdatei, Now.ToString & " " & "Error in httpTPeaks.vb:fileupload Convert.ToBase64String: " & ex.Message & vbNewLine, True)
+                Return 102
+            End Try
+
+            _postData("UploadClient") = sClientID
+            _postData("Filename") = Uploadfile
+            _postData("Data") = base64File
+            _postData("Title") = pAktivitaetsName
+            Try
+                status = GetResponseFromURL_POST_asynchron(sUploadURL, _postData, True)
+                If status = 301 Then
+                    iUploadError = 301
+                ElseIf status = 149 Then
+                    iUploadError = 149
+                ElseIf status <> 200 Then
+                    iUploadError = 120
+                End If
+
+            Catch ex As Exception
+                iUploadError = 121
+            End Try
+        Else
+            iUploadError = 130
+        End If
+        Return iUploadError
+
+    End Function
+
+End Class
