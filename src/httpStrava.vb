@@ -521,7 +521,7 @@ Public Class httpStrava
         ' Opened before the request, relative to the current directory, so an existing
         ' activities.csv is emptied even when the request fails.
         Dim sw As New StreamWriter("activities.csv")
-        Dim anwortdeserialisiert() As SummaryActivity
+        Dim anwortdeserialisiert() As Activity
         Dim i As Integer
         Dim sAktivitaet As String
         Dim sTrenner As String = vbTab
@@ -537,7 +537,7 @@ Public Class httpStrava
         If iStatus = 200 Then
             If res.Trim <> "" Then
                 Try
-                    anwortdeserialisiert = JsonConvert.DeserializeObject(Of SummaryActivity())(res)
+                    anwortdeserialisiert = JsonConvert.DeserializeObject(Of Activity())(res)
                     sw.WriteLine("id" & sTrenner &
                                  "name" & sTrenner &
                                  "start_date" & sTrenner &
