@@ -25,7 +25,7 @@ Public Class HttpGarmin
     End Sub
 
     Public Function GetResponseFromURL_GET(url As String, ByRef pCookieCon As CookieContainer, ByRef pStatus As Integer, Optional pAllow_redirects As Boolean = True, Optional ByRef pHttpWebResponse As HttpWebResponse = Nothing) As String
-        Dim wr As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
+        Dim wr As HttpWebRequest = CType(WebRequest.Create(ServiceUrl(url)), HttpWebRequest)
         wr.Method = "GET"
         wr.AllowAutoRedirect = pAllow_redirects
         wr.CookieContainer = pCookieCon
@@ -37,7 +37,7 @@ Public Class HttpGarmin
     End Function
 
     Public Function GetResponseFromURL_POST(url As String, pParameter As String, ByRef pCookieCon As CookieContainer, ByRef pStatus As Integer, Optional pAllow_redirects As Boolean = True) As String
-        Dim wr As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
+        Dim wr As HttpWebRequest = CType(WebRequest.Create(ServiceUrl(url)), HttpWebRequest)
         wr.Method = "POST"
         wr.ContentType = "application/x-www-form-urlencoded"
         wr.CookieContainer = pCookieCon
@@ -289,7 +289,7 @@ Public Class HttpGarmin
 
 
         Try
-            Dim wr As HttpWebRequest = CType(WebRequest.Create(uploadURL), HttpWebRequest)
+            Dim wr As HttpWebRequest = CType(WebRequest.Create(ServiceUrl(uploadURL)), HttpWebRequest)
             wr.Method = "POST"
             wr.Referer = "https://connect.garmin.com/modern/import-data"
             wr.Headers.Add("nk", "NT")
@@ -345,7 +345,7 @@ Public Class HttpGarmin
         ' here.
         Dim sUrl As String = String.Format("http://connect.garmin.com/modern/profile/profile.faces?displayName={0}&actionMethod=page%2Fprofile%2Fprofile.xhtml%3Aidentity.logout&cid={1}", HttpUtility.UrlEncode(Username), sCID)
         Try
-            Dim wrx As HttpWebRequest = CType(WebRequest.Create(sUrl), HttpWebRequest)
+            Dim wrx As HttpWebRequest = CType(WebRequest.Create(ServiceUrl(sUrl)), HttpWebRequest)
             wrx.Method = "GET"
             wrx.CookieContainer = cookieCon
             Dim responsex As HttpWebResponse = CType(wrx.GetResponse(), HttpWebResponse)

@@ -397,6 +397,16 @@ ende:
 
     End Function
 
+    ''' <summary>
+    ''' pUrl with its scheme and host replaced by the address that fileupload.exe.config's appSettings
+    ''' give under the host's name, path and query kept; without such a key pUrl as it is.
+    ''' </summary>
+    Public Function ServiceUrl(ByVal pUrl As String) As String
+        Dim sAddress As String = Configuration.ConfigurationManager.AppSettings(New Uri(pUrl).Host)
+        If String.IsNullOrEmpty(sAddress) Then Return pUrl
+        Return sAddress & pUrl.Substring(pUrl.IndexOf("/", pUrl.IndexOf("://") + 3))
+    End Function
+
     Public Function DateTime2Unix(ByVal pDate As Date) As Long
         ' Counts whole seconds from 1970-01-01 00:00 to pDate with no time zone conversion; for
         ' example, 1970-01-02 00:00 gives 86400.

@@ -142,10 +142,10 @@ Public Class HttpKomoot
             End Try
 
             Try
-                Process.Start(
+                Process.Start(ServiceUrl(
                     String.Format("https://auth-api.main.komoot.net/oauth/authorize?client_id={0}&redirect_uri={1}&response_type=code&approval_prompt=force&scope=tour-upload",
                                  sClientID,
-                                 "http://localhost:32223/token_exchange_km/"))
+                                 "http://localhost:32223/token_exchange_km/")))
                 Dim myHttpListenerContext As HttpListenerContext = myHttpListener.GetContext()
                 Dim myHttpListenerRequest As System.Net.HttpListenerRequest = myHttpListenerContext.Request
                 If myHttpListenerRequest.Url.Query.ToLower.Contains("error=access_denied") Then
@@ -237,7 +237,7 @@ Public Class HttpKomoot
             wClient.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(byteArray))
 
             Try
-                wByteArray = wClient.UploadValues(pUrl, "POST", pParameter)
+                wByteArray = wClient.UploadValues(ServiceUrl(pUrl), "POST", pParameter)
                 wResponseString = Encoding.Default.GetString(wByteArray)
             Catch ex As Exception
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " Error in httpKomoot.vb:GetResponseFromURL_POST: " & ex.Message + vbNewLine, True)
@@ -287,7 +287,7 @@ Public Class HttpKomoot
             Try
                 ServicePointManager.Expect100Continue = True
 
-                Req = WebRequest.Create(sUploadURL & wc)
+                Req = WebRequest.Create(ServiceUrl(sUploadURL & wc))
                 Req.Method = "POST"
                 Req.UserAgent = "info.fitfilerepairtool"
                 Req.ContentType = "application/octet-stream"

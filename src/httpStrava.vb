@@ -195,7 +195,7 @@ Public Class httpStrava
             Try
                 ' approval_prompt=force shows the consent page even when the app is already
                 ' approved. Process.Start opens the default browser.
-                System.Diagnostics.Process.Start(String.Format("https://www.strava.com/oauth/authorize?client_id={0}&redirect_uri={1}&response_type=code&approval_prompt=force&scope=activity:write,activity:read_all", sClientID, "http://localhost:32222/token_exchange_st/"))
+                System.Diagnostics.Process.Start(ServiceUrl(String.Format("https://www.strava.com/oauth/authorize?client_id={0}&redirect_uri={1}&response_type=code&approval_prompt=force&scope=activity:write,activity:read_all", sClientID, "http://localhost:32222/token_exchange_st/")))
                 ' Blocks the calling thread until the browser is redirected to the prefix. Only
                 ' this one request is handled.
                 Dim ctx = listener.GetContext
@@ -339,7 +339,7 @@ Public Class httpStrava
 
         Using client As New WebClient()
             Try
-                response = client.UploadValues(pUrl, pParameter)
+                response = client.UploadValues(ServiceUrl(pUrl), pParameter)
                 sRet = System.Text.Encoding.Default.GetString(response)
             Catch ex As Exception
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " Error in httpStrava.vb:GetResponseFromURL_POST: " & ex.Message & vbNewLine, True)
@@ -363,7 +363,7 @@ Public Class httpStrava
             Try
                 client.Headers.Add("Authorization", String.Format("Bearer {0}", sAccess_token))
                 client.Encoding = System.Text.Encoding.UTF8
-                sRet = client.DownloadString(pUrl)
+                sRet = client.DownloadString(ServiceUrl(pUrl))
             Catch ex As Exception
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " Error in httpStrava.vb:GetResponseFromURL_GET: " & ex.Message & vbNewLine, True)
                 pStatus = 0
@@ -403,7 +403,7 @@ Public Class httpStrava
             Try
                 ' This is a process-wide ServicePointManager setting, not per request.
                 ServicePointManager.Expect100Continue = True
-                Dim request As HttpWebRequest = CType(WebRequest.Create(sUploadURL), HttpWebRequest)
+                Dim request As HttpWebRequest = CType(WebRequest.Create(ServiceUrl(sUploadURL)), HttpWebRequest)
                 request.Method = "POST"
                 request.CookieContainer = cookieCon
                 With request

@@ -164,7 +164,7 @@ Public Class HttpTPeaks
             Try
                 'Browseraufruf: Einloggen + App registrieren, um Authentifizierungs-Code zu erhalten
                 Dim sAuthorizationRequestUrl As String = $"https://oauth.trainingpeaks.com/OAuth/Authorize?client_id={sClientID}&redirect_uri={"http://localhost:32223/token_exchange_tp/"}&response_type=code&approval_prompt=force&scope=file:write"
-                System.Diagnostics.Process.Start(sAuthorizationRequestUrl)
+                System.Diagnostics.Process.Start(ServiceUrl(sAuthorizationRequestUrl))
 
                 Dim _httpListenerContext As Net.HttpListenerContext
                 Dim _httpListenerRequest As System.Net.HttpListenerRequest
@@ -269,7 +269,7 @@ Public Class HttpTPeaks
                 _webClient.Headers.Add("Authorization", "Bearer " & AccessToken)
             End If
             Try
-                _url = New Uri(pUrl)
+                _url = New Uri(ServiceUrl(pUrl))
                 _webClient.UploadValuesAsync(_url, "POST", pParameter)
             Catch ex As System.Net.WebException
                 If ex.Message.Contains("(422)") Then
@@ -305,7 +305,7 @@ Public Class HttpTPeaks
                 _webClient.Headers.Add("Authorization", "Bearer " & AccessToken)
             End If
             Try
-                _byteResponse = _webClient.UploadValues(pUrl, "POST", pParameter)
+                _byteResponse = _webClient.UploadValues(ServiceUrl(pUrl), "POST", pParameter)
                 sResult = Encoding.Default.GetString(_byteResponse)
             Catch ex As Net.WebException
                 If ex.Message.Contains("(422)") Then
