@@ -15,8 +15,9 @@ Module StandIn
     Public ReadOnly Latin1 As Encoding = Encoding.GetEncoding(28591)
 
     Sub Main(ByVal args As String())
+        If args.Length >= 2 Then Garmin.Account = {args(0), args(1)}
         Dim services As New Dictionary(Of Integer, Action(Of HttpListenerContext)) From {
-            {32241, AddressOf Strava.Handle}}
+            {32240, AddressOf Garmin.Handle}, {32241, AddressOf Strava.Handle}}
         For Each service In services
             Dim listener As New HttpListener()
             listener.Prefixes.Add(String.Format("http://localhost:{0}/", service.Key))
@@ -45,6 +46,7 @@ Module StandIn
     Public Sub Reply(ByVal ctx As HttpListenerContext, ByVal status As Integer, ByVal body As String)
         Dim bytes As Byte() = Encoding.UTF8.GetBytes(body)
         ctx.Response.StatusCode = status
+        ctx.Response.KeepAlive = False
         ctx.Response.ContentType = If(body.StartsWith("{") Or body.StartsWith("["), "application/json", "text/html")
         ctx.Response.ContentLength64 = bytes.Length
         ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
@@ -53,6 +55,7 @@ Module StandIn
 
     Public Sub Redirect(ByVal ctx As HttpListenerContext, ByVal location As String)
         ctx.Response.StatusCode = 302
+        ctx.Response.KeepAlive = False
         ctx.Response.AddHeader("Location", location)
         ctx.Response.Close()
     End Sub
