@@ -310,6 +310,8 @@ Public Class HttpTPeaks
             Catch ex As Net.WebException
                 If ex.Message.Contains("(422)") Then
                     pStatus = 301
+                Else
+                    pStatus = 0
                 End If
             Catch ex As Exception
                 My.Computer.FileSystem.WriteAllText(Module1.sLogdatei, Now.ToString & " " & "Error in httpTPeaks.vb:GetResponseFromURL_POST: " & ex.Message & vbNewLine, True)

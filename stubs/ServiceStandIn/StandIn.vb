@@ -17,7 +17,8 @@ Module StandIn
     Sub Main(ByVal args As String())
         If args.Length >= 2 Then Garmin.Account = {args(0), args(1)}
         Dim services As New Dictionary(Of Integer, Action(Of HttpListenerContext)) From {
-            {32240, AddressOf Garmin.Handle}, {32241, AddressOf Strava.Handle}}
+            {32240, AddressOf Garmin.Handle}, {32241, AddressOf Strava.Handle},
+            {32242, AddressOf TrainingPeaks.Handle}, {32243, AddressOf Komoot.Handle}}
         For Each service In services
             Dim listener As New HttpListener()
             listener.Prefixes.Add(String.Format("http://localhost:{0}/", service.Key))
