@@ -17,12 +17,7 @@ Module Komoot
                 Reply(ctx, 401, "{""error"":""unauthorized""}")
                 Return
             End If
-            Dim tokens As String() = SignIn.Exchange(ReadForm(ctx))
-            If tokens Is Nothing Then
-                Reply(ctx, 400, "{""error"":""invalid_grant""}")
-            Else
-                Reply(ctx, 200, String.Format("{{""access_token"":""{0}"",""token_type"":""bearer"",""refresh_token"":""{1}"",""expires_in"":3600,""scope"":""tour-upload""}}", tokens(0), tokens(1)))
-            End If
+            SignIn.Token(ctx, ReadForm(ctx), "{{""access_token"":""{0}"",""token_type"":""bearer"",""refresh_token"":""{1}"",""expires_in"":21600,""scope"":""tour-upload""}}")
         ElseIf path = "/v007/tours/" AndAlso ctx.Request.HttpMethod = "POST" Then
             If Not SignIn.Authorized(ctx) Then
                 Reply(ctx, 401, "{""error"":""unauthorized""}")

@@ -36,7 +36,7 @@ Public Class OAuthState
     ''' A code (once, with the redirect_uri it was issued for, where one is sent) or a refresh
     ''' token (once) for a new access and refresh token; Nothing for anything else.
     ''' </summary>
-    Public Function Exchange(ByVal form As NameValueCollection) As String()
+    Private Function Exchange(ByVal form As NameValueCollection) As String()
         Select Case form("grant_type")
             Case "authorization_code"
                 Dim code As String = If(form("code"), "")
@@ -53,6 +53,19 @@ Public Class OAuthState
         RefreshTokens.Add(tokens(1))
         Return tokens
     End Function
+
+    ''' <summary>
+    ''' Answers a token request: 400 where Exchange refuses it, else the service's JSON, json, with
+    ''' the access token as {0}, the refresh token as {1} and their expiry in Unix seconds as {2}.
+    ''' </summary>
+    Public Sub Token(ByVal ctx As HttpListenerContext, ByVal form As NameValueCollection, ByVal json As String)
+        Dim tokens As String() = Exchange(form)
+        If tokens Is Nothing Then
+            Reply(ctx, 400, "{""error"":""invalid_grant""}")
+        Else
+            Reply(ctx, 200, String.Format(json, tokens(0), tokens(1), UnixSeconds(Date.UtcNow) + 21600))
+        End If
+    End Sub
 
     Public Function Authorized(ByVal ctx As HttpListenerContext) As Boolean
         Dim header As String = If(ctx.Request.Headers("Authorization"), "")

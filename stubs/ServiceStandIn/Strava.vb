@@ -15,13 +15,7 @@ Module Strava
         If path = "/oauth/authorize" Then
             SignIn.SignIn(ctx, True)
         ElseIf path = "/oauth/token" AndAlso ctx.Request.HttpMethod = "POST" Then
-            Dim tokens As String() = SignIn.Exchange(ReadForm(ctx))
-            If tokens Is Nothing Then
-                Reply(ctx, 400, "{""message"":""Bad Request""}")
-            Else
-                Reply(ctx, 200, String.Format("{{""token_type"":""Bearer"",""access_token"":""{0}"",""refresh_token"":""{1}"",""expires_at"":{2},""expires_in"":21600,""athlete"":{{""id"":1}}}}",
-                                              tokens(0), tokens(1), UnixSeconds(Date.UtcNow) + 21600))
-            End If
+            SignIn.Token(ctx, ReadForm(ctx), "{{""token_type"":""Bearer"",""access_token"":""{0}"",""refresh_token"":""{1}"",""expires_at"":{2},""expires_in"":21600,""athlete"":{{""id"":1}}}}")
         ElseIf Not SignIn.Authorized(ctx) Then
             Reply(ctx, 401, "{""message"":""Authorization Error""}")
         ElseIf path = "/api/v3/uploads" AndAlso ctx.Request.HttpMethod = "POST" Then

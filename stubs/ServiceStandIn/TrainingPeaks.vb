@@ -1,5 +1,6 @@
 ' Part of the web services' stand-in: TrainingPeaks (oauth.trainingpeaks.com and
 ' api.trainingpeaks.com) on port 32242. Sign-in and file uploads.
+Imports System.Collections.Specialized
 Imports System.Net
 
 Module TrainingPeaks
@@ -12,13 +13,10 @@ Module TrainingPeaks
         If path = "/OAuth/Authorize" Then
             SignIn.SignIn(ctx, False)
         ElseIf path = "/oauth/token" AndAlso ctx.Request.HttpMethod = "POST" Then
+            ' Without the client's id and secret the form counts as empty, which is refused.
             Dim form = ReadForm(ctx)
-            Dim tokens As String() = If(form("client_id") Is Nothing Or form("client_secret") Is Nothing, Nothing, SignIn.Exchange(form))
-            If tokens Is Nothing Then
-                Reply(ctx, 400, "{""error"":""invalid_grant""}")
-            Else
-                Reply(ctx, 200, String.Format("{{""access_token"":""{0}"",""token_type"":""bearer"",""expires_in"":3600,""refresh_token"":""{1}"",""scope"":""file:write""}}", tokens(0), tokens(1)))
-            End If
+            SignIn.Token(ctx, If(form("client_id") Is Nothing Or form("client_secret") Is Nothing, New NameValueCollection, form),
+                         "{{""access_token"":""{0}"",""token_type"":""bearer"",""expires_in"":21600,""refresh_token"":""{1}"",""scope"":""file:write""}}")
         ElseIf path = "/v3/file" AndAlso ctx.Request.HttpMethod = "POST" Then
             If Not SignIn.Authorized(ctx) Then
                 Reply(ctx, 401, "{""message"":""Authorization has been denied for this request.""}")
