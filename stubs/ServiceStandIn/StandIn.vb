@@ -47,7 +47,6 @@ Module StandIn
     Public Sub Reply(ByVal ctx As HttpListenerContext, ByVal status As Integer, ByVal body As String)
         Dim bytes As Byte() = Encoding.UTF8.GetBytes(body)
         ctx.Response.StatusCode = status
-        ctx.Response.KeepAlive = False
         ctx.Response.ContentType = If(body.StartsWith("{") Or body.StartsWith("["), "application/json", "text/html")
         ctx.Response.ContentLength64 = bytes.Length
         ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
@@ -56,7 +55,6 @@ Module StandIn
 
     Public Sub Redirect(ByVal ctx As HttpListenerContext, ByVal location As String)
         ctx.Response.StatusCode = 302
-        ctx.Response.KeepAlive = False
         ctx.Response.AddHeader("Location", location)
         ctx.Response.Close()
     End Sub
