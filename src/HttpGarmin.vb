@@ -29,7 +29,13 @@ Public Class HttpGarmin
         wr.Method = "GET"
         wr.AllowAutoRedirect = pAllow_redirects
         wr.CookieContainer = pCookieCon
-        Dim response2 As HttpWebResponse = CType(wr.GetResponse(), HttpWebResponse)
+        Dim response2 As HttpWebResponse
+        Try
+            response2 = CType(wr.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            ' An error status such as 404 is returned in pStatus like any other.
+            response2 = CType(ex.Response, HttpWebResponse)
+        End Try
         pStatus = response2.StatusCode
         pHttpWebResponse = response2
         Dim sr As StreamReader = New StreamReader(response2.GetResponseStream())
@@ -275,12 +281,12 @@ Public Class HttpGarmin
             Try
                 ' Non-FIT files are parsed as XML. MoveToContent skips the declaration, so only
                 ' the root element is uploaded, with whitespace nodes dropped and the text
-                ' re-encoded in the system's default code page.
+                ' encoded as UTF-8, as XML without a declaration is read.
                 Using reader As XmlTextReader = New XmlTextReader(My.Application.Info.DirectoryPath & "\" & Uploadfile)
                     reader.WhitespaceHandling = WhitespaceHandling.None
                     reader.MoveToContent()
                     sXMLInhalt = reader.ReadOuterXml
-                    byteCSVFile = Text.Encoding.Default.GetBytes(sXMLInhalt)
+                    byteCSVFile = Text.Encoding.UTF8.GetBytes(sXMLInhalt)
                 End Using
             Catch ex As Exception
                 Return 102 'Hochladedatei nicht lesbar

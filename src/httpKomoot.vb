@@ -35,7 +35,7 @@ Public Class HttpKomoot
         Dim myCred As FileStream = Nothing
         Dim myCryptoStream As CryptoStream = Nothing
 
-        Dim myReader As StreamReader = Nothing
+        Dim myReader As TextReader = Nothing
         Dim key As New Security.Cryptography.DESCryptoServiceProvider
 
         pRet = 0
@@ -44,9 +44,7 @@ Public Class HttpKomoot
         key.IV = Text.Encoding.ASCII.GetBytes("12345678")
         If File.Exists(My.Application.Info.DirectoryPath + "\komoot.cred") Then
             Try
-                myCred = New FileStream(My.Application.Info.DirectoryPath + "\komoot.cred", FileMode.Open)
-                myCryptoStream = New CryptoStream(myCred, key.CreateDecryptor(), CryptoStreamMode.Read)
-                myReader = New StreamReader(myCryptoStream)
+                myReader = New StringReader(httpStrava.ReadCredentialText(My.Application.Info.DirectoryPath + "\komoot.cred", key))
                 sRefresh_token = myReader.ReadLine
                 sAccess_token = myReader.ReadLine
                 sExpires_in = myReader.ReadLine
@@ -103,15 +101,7 @@ Public Class HttpKomoot
                     End Select
                 Next
                 Try
-                    myCred = New FileStream(My.Application.Info.DirectoryPath + "\komoot.cred", FileMode.Create)
-                    myCryptoStream = New CryptoStream(myCred, key.CreateEncryptor(), CryptoStreamMode.Write)
-                    Dim myWriter As StreamWriter = New StreamWriter(myCryptoStream)
-                    myWriter.WriteLine(sRefresh_token)
-                    myWriter.WriteLine(sAccess_token)
-                    myWriter.WriteLine(sExpires_in)
-                    myWriter.Close()
-                    myCryptoStream.Close()
-                    myCred.Close()
+                    File.WriteAllBytes(My.Application.Info.DirectoryPath + "\komoot.cred", ProtectedData.Protect(Text.Encoding.UTF8.GetBytes(sRefresh_token & vbCrLf & sAccess_token & vbCrLf & sExpires_in & vbCrLf), Nothing, DataProtectionScope.CurrentUser))
                 Catch ex As Exception
                     pRet = 305
                 End Try
@@ -158,7 +148,7 @@ Public Class HttpKomoot
                 iIndex = myHttpListenerRequest.Url.Query.ToLower.IndexOf("code=")
                 Dim sCode As String
                 If iIndex > -1 Then
-                    sCode = myHttpListenerRequest.Url.Query.Substring(iIndex + 5)
+                    sCode = System.Web.HttpUtility.UrlDecode(myHttpListenerRequest.Url.Query.Substring(iIndex + 5).Split("&"c)(0))
 
                     sResponse = "<HTML><HEAD><TITLE>Fit File Repair Tool</TITLE></HEAD><BODY style='font-family: Tahoma,Arial,sans-serif; font-size: 13px;'><br />&nbsp;&nbsp;Thank you. The application 'Fit File Repair Tool' is now <strong>registered</strong> in your Komoot profile.</BODY></HTML>"
                     ShowUserMessage(sResponse, myHttpListenerContext)
@@ -193,15 +183,7 @@ Public Class HttpKomoot
                             End Select
                         Next
                         Try
-                            myCred = New FileStream(My.Application.Info.DirectoryPath + "\komoot.cred", FileMode.Create)
-                            myCryptoStream = New CryptoStream(myCred, key.CreateEncryptor(), CryptoStreamMode.Write)
-                            Dim myWriter As StreamWriter = New StreamWriter(myCryptoStream)
-                            myWriter.WriteLine(sRefresh_token)
-                            myWriter.WriteLine(sAccess_token)
-                            myWriter.WriteLine(sExpires_in)
-                            myWriter.Close()
-                            myCryptoStream.Close()
-                            myCred.Close()
+                            File.WriteAllBytes(My.Application.Info.DirectoryPath + "\komoot.cred", ProtectedData.Protect(Text.Encoding.UTF8.GetBytes(sRefresh_token & vbCrLf & sAccess_token & vbCrLf & sExpires_in & vbCrLf), Nothing, DataProtectionScope.CurrentUser))
                         Catch ex As Exception
                             pRet = 305
                         End Try

@@ -300,9 +300,10 @@ Public Class httpStrava
     ''' <summary>
     ''' Tries the current-user Windows data protection format first. A CryptographicException means
     ''' the file is treated as the older DES-encrypted format. If both fail, the exception reaches
-    ''' the caller's Catch, the tokens stay empty and the constructor returns 118.
+    ''' the caller's Catch, the tokens stay empty and the constructor returns 118 (TrainingPeaks 148,
+    ''' Komoot 158).
     ''' </summary>
-    Private Shared Function ReadCredentialText(ByVal pFile As String, ByVal pDES As DESCryptoServiceProvider) As String
+    Friend Shared Function ReadCredentialText(ByVal pFile As String, ByVal pDES As DESCryptoServiceProvider) As String
         Dim abData As Byte() = IO.File.ReadAllBytes(pFile)
         Try
             Return System.Text.Encoding.UTF8.GetString(ProtectedData.Unprotect(abData, Nothing, DataProtectionScope.CurrentUser))
@@ -560,7 +561,6 @@ Public Class httpStrava
                             End If
                         End With
                     Next
-                    sw.Close()
                 Catch ex As Exception
                     iRet = 120
                 End Try
@@ -570,6 +570,7 @@ Public Class httpStrava
         Else
             iRet = 120
         End If
+        sw.Close()
         Return iRet
     End Function
 
@@ -759,7 +760,6 @@ Public Class httpStrava
                             If Right(sLine, 1) = vbTab Then sLine = Left(sLine, Len(sLine) - 1)
                             swStravastreams.WriteLine(sLine)
                         Next
-                        swStravastreams.Close()
                     Else
                         iRet = 133
                     End If
@@ -770,6 +770,7 @@ Public Class httpStrava
                 iRet = 133
             End Try
         End If
+        swStravastreams.Close()
         Return iRet
     End Function
 

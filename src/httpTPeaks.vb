@@ -35,7 +35,7 @@ Public Class HttpTPeaks
         Dim KeyValue As String()
         Dim fileStream As FileStream = Nothing
         Dim cryptoStream As CryptoStream = Nothing
-        Dim streamReader As StreamReader = Nothing
+        Dim streamReader As TextReader = Nothing
         Dim des As New System.Security.Cryptography.DESCryptoServiceProvider
 
         pRet = 0
@@ -50,9 +50,7 @@ Public Class HttpTPeaks
             'Zugangsdaten vorhanden
 
             Try
-                fileStream = New FileStream(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", FileMode.Open)
-                cryptoStream = New CryptoStream(fileStream, des.CreateDecryptor(), CryptoStreamMode.Read)
-                streamReader = New StreamReader(cryptoStream)
+                streamReader = New StringReader(httpStrava.ReadCredentialText(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", des))
 
                 sRefresh_token = streamReader.ReadLine()
                 sAccess_token = streamReader.ReadLine()
@@ -118,17 +116,7 @@ Public Class HttpTPeaks
                 Next wert
 
                 Try
-                    fileStream = New FileStream(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", FileMode.Create)
-                    cryptoStream = New CryptoStream(fileStream, des.CreateEncryptor(), CryptoStreamMode.Write)
-                    Dim streamWriter As New StreamWriter(cryptoStream)
-
-                    streamWriter.WriteLine(sRefresh_token)
-                    streamWriter.WriteLine(sAccess_token)
-                    streamWriter.WriteLine(sExpires_in)
-
-                    streamWriter.Close()
-                    cryptoStream.Close()
-                    fileStream.Close()
+                    File.WriteAllBytes(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", ProtectedData.Protect(Text.Encoding.UTF8.GetBytes(sRefresh_token & vbCrLf & sAccess_token & vbCrLf & sExpires_in & vbCrLf), Nothing, DataProtectionScope.CurrentUser))
 
                 Catch ex As Exception
                     pRet = 304
@@ -186,7 +174,7 @@ Public Class HttpTPeaks
                 idx = _httpListenerRequest.Url.Query.ToLower().IndexOf("code=")
                 If idx > -1 Then
                     '***********************************************************************************
-                    sAuthorization_Code = _httpListenerRequest.Url.Query.Substring(idx + 5)
+                    sAuthorization_Code = _httpListenerRequest.Url.Query.Substring(idx + 5).Split("&"c)(0)
                     sMessageForUser = "<HTML><HEAD><TITLE>Fit File Repair Tool</TITLE></HEAD><BODY style='font-family: Tahoma,Arial,sans-serif; font-size: 13px;'><br />" _
                              & "&nbsp;&nbsp;Thank you. The application 'Fit File Repair Tool' is now <strong>registered</strong> in your TrainingPeaks profile.</BODY></HTML>"
                     ShowUserMessage(sMessageForUser, _httpListenerContext)
@@ -226,17 +214,7 @@ Public Class HttpTPeaks
                         Next wert
 
                         Try
-                            fileStream = New FileStream(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", FileMode.Create)
-                            cryptoStream = New CryptoStream(fileStream, des.CreateEncryptor(), CryptoStreamMode.Write)
-                            Dim streamWriter As New StreamWriter(cryptoStream)
-
-                            streamWriter.WriteLine(sRefresh_token)
-                            streamWriter.WriteLine(sAccess_token)
-                            streamWriter.WriteLine(sExpires_in)
-
-                            streamWriter.Close()
-                            cryptoStream.Close()
-                            fileStream.Close()
+                            File.WriteAllBytes(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", ProtectedData.Protect(Text.Encoding.UTF8.GetBytes(sRefresh_token & vbCrLf & sAccess_token & vbCrLf & sExpires_in & vbCrLf), Nothing, DataProtectionScope.CurrentUser))
 
                         Catch ex As Exception
                             pRet = 304
@@ -288,7 +266,7 @@ Public Class HttpTPeaks
                 Threading.Thread.Sleep(1000)
             Next
         End With
-        If iTimeCount >= iTimeOut Then
+        If iStatus = 0 Then
             iStatus = 149
         End If
 

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Security.Cryptography
 Imports Xunit
 
 ''' <summary>
@@ -25,11 +26,18 @@ Public Class SignInTests
         Return sStale
     End Function
 
+    ''' <summary>
+    ''' The folder's .cred file opened as the user's protected data, which only this user can read.
+    ''' </summary>
+    Private Function Unprotected(credFile As String) As Byte()
+        Return ProtectedData.Unprotect(File.ReadAllBytes(Path.Combine(Folder, credFile)), Nothing, DataProtectionScope.CurrentUser)
+    End Function
+
     <Fact>
     Public Sub TrainingPeaksSignsInUploadsThenTheSameFileAgainGives301()
         Dim sArgs As String = "TP user secret " & WriteFit("ride.fit") & " 5.16 Title"
         Assert.Equal(0, RunWithStandIns(Folder, sArgs))
-        Assert.True(File.Exists(Path.Combine(Folder, "trainingpeaks.cred")))
+        Assert.NotEmpty(Unprotected("trainingpeaks.cred"))
         Assert.Equal(301, RunWithStandIns(Folder, sArgs))
     End Sub
 
@@ -53,8 +61,14 @@ Public Class SignInTests
     Public Sub KomootSignsInUploadsThenTheSameFileAgainGives301()
         Dim sArgs As String = "KM user secret " & WriteFit("ride.fit") & " 5.16 x"
         Assert.Equal(0, RunWithStandIns(Folder, sArgs))
-        Assert.True(File.Exists(Path.Combine(Folder, "komoot.cred")))
+        ' A file of the older format, DES with the program's fixed key, is still read, and is
+        ' written anew as protected data.
+        Dim abText As Byte() = Unprotected("komoot.cred")
+        Using des As New DESCryptoServiceProvider With {.Key = Text.Encoding.ASCII.GetBytes("CHANGEME"), .IV = Text.Encoding.ASCII.GetBytes("12345678")}
+            File.WriteAllBytes(Path.Combine(Folder, "komoot.cred"), des.CreateEncryptor.TransformFinalBlock(abText, 0, abText.Length))
+        End Using
         Assert.Equal(301, RunWithStandIns(Folder, sArgs))
+        Assert.NotEmpty(Unprotected("komoot.cred"))
     End Sub
 
     <Fact>
