@@ -32,9 +32,6 @@ Public Class HttpKomoot
         Dim httpParameter As Collections.Specialized.NameValueCollection = New Collections.Specialized.NameValueCollection()
         Dim sToken() As String
 
-        Dim myCred As FileStream = Nothing
-        Dim myCryptoStream As CryptoStream = Nothing
-
         Dim myReader As TextReader = Nothing
         Dim key As New Security.Cryptography.DESCryptoServiceProvider
 
@@ -56,20 +53,6 @@ Public Class HttpKomoot
                     End If
                 Catch exe As Exception
                     myReader = Nothing
-                End Try
-                Try
-                    If myCryptoStream IsNot Nothing Then
-                        myCryptoStream.Close()
-                    End If
-                Catch exe As Exception
-                    myCryptoStream = Nothing
-                End Try
-                Try
-                    If myCred IsNot Nothing Then
-                        myCred.Close()
-                    End If
-                Catch exe As Exception
-                    myCred = Nothing
                 End Try
             End Try
             If sRefresh_token = "" Then
@@ -101,7 +84,7 @@ Public Class HttpKomoot
                     End Select
                 Next
                 Try
-                    File.WriteAllBytes(My.Application.Info.DirectoryPath + "\komoot.cred", ProtectedData.Protect(Text.Encoding.UTF8.GetBytes(sRefresh_token & vbCrLf & sAccess_token & vbCrLf & sExpires_in & vbCrLf), Nothing, DataProtectionScope.CurrentUser))
+                    httpStrava.WriteCredentials(My.Application.Info.DirectoryPath + "\komoot.cred", sRefresh_token, sAccess_token, sExpires_in)
                 Catch ex As Exception
                     pRet = 305
                 End Try
@@ -183,7 +166,7 @@ Public Class HttpKomoot
                             End Select
                         Next
                         Try
-                            File.WriteAllBytes(My.Application.Info.DirectoryPath + "\komoot.cred", ProtectedData.Protect(Text.Encoding.UTF8.GetBytes(sRefresh_token & vbCrLf & sAccess_token & vbCrLf & sExpires_in & vbCrLf), Nothing, DataProtectionScope.CurrentUser))
+                            httpStrava.WriteCredentials(My.Application.Info.DirectoryPath + "\komoot.cred", sRefresh_token, sAccess_token, sExpires_in)
                         Catch ex As Exception
                             pRet = 305
                         End Try

@@ -153,7 +153,7 @@ Public Class httpStrava
 
                 'Daten in strava.cred übernehmen
                 Try
-                    WriteCredentials(My.Application.Info.DirectoryPath & "\strava.cred")
+                    WriteCredentials(My.Application.Info.DirectoryPath & "\strava.cred", sRefresh_token, sAccess_token, sExpires_at)
                 Catch ex As Exception
                     ' Does not return. The new tokens stay in memory and this instance can still
                     ' be used, but the next start reads the old file.
@@ -276,7 +276,7 @@ Public Class httpStrava
 
                             'Daten in strava.cred übernehmen
                             Try
-                                WriteCredentials(My.Application.Info.DirectoryPath & "\strava.cred")
+                                WriteCredentials(My.Application.Info.DirectoryPath & "\strava.cred", sRefresh_token, sAccess_token, sExpires_at)
                             Catch ex As Exception
                                 pRet = 303
                             End Try
@@ -318,12 +318,12 @@ Public Class httpStrava
     End Function
 
     ''' <summary>
-    ''' Three CRLF-separated lines in the order the constructor reads them back: refresh token,
-    ''' access token, expires_at. The protection scope is the current Windows user, so another
+    ''' Three CRLF-separated lines in the order the constructors read them back: refresh token,
+    ''' access token, expiry. The protection scope is the current Windows user, so another
     ''' account cannot read the file.
     ''' </summary>
-    Private Sub WriteCredentials(ByVal pFile As String)
-        Dim sText As String = sRefresh_token & vbCrLf & sAccess_token & vbCrLf & sExpires_at & vbCrLf
+    Friend Shared Sub WriteCredentials(ByVal pFile As String, ByVal pRefresh_token As String, ByVal pAccess_token As String, ByVal pExpires As String)
+        Dim sText As String = pRefresh_token & vbCrLf & pAccess_token & vbCrLf & pExpires & vbCrLf
         IO.File.WriteAllBytes(pFile, ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(sText), Nothing, DataProtectionScope.CurrentUser))
     End Sub
 

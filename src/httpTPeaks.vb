@@ -33,8 +33,6 @@ Public Class HttpTPeaks
         Dim sResult As String = ""
         Dim postdata As New System.Collections.Specialized.NameValueCollection
         Dim KeyValue As String()
-        Dim fileStream As FileStream = Nothing
-        Dim cryptoStream As CryptoStream = Nothing
         Dim streamReader As TextReader = Nothing
         Dim des As New System.Security.Cryptography.DESCryptoServiceProvider
 
@@ -64,20 +62,6 @@ Public Class HttpTPeaks
                     End If
                 Catch ex As Exception
                     streamReader = Nothing
-                End Try
-                Try
-                    If cryptoStream IsNot Nothing Then
-                        cryptoStream.Close()
-                    End If
-                Catch ex As Exception
-                    cryptoStream = Nothing
-                End Try
-                Try
-                    If fileStream IsNot Nothing Then
-                        fileStream.Close()
-                    End If
-                Catch ex As Exception
-                    fileStream = Nothing
                 End Try
             End Try
 
@@ -116,7 +100,7 @@ Public Class HttpTPeaks
                 Next wert
 
                 Try
-                    File.WriteAllBytes(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", ProtectedData.Protect(Text.Encoding.UTF8.GetBytes(sRefresh_token & vbCrLf & sAccess_token & vbCrLf & sExpires_in & vbCrLf), Nothing, DataProtectionScope.CurrentUser))
+                    httpStrava.WriteCredentials(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", sRefresh_token, sAccess_token, sExpires_in)
 
                 Catch ex As Exception
                     pRet = 304
@@ -214,7 +198,7 @@ Public Class HttpTPeaks
                         Next wert
 
                         Try
-                            File.WriteAllBytes(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", ProtectedData.Protect(Text.Encoding.UTF8.GetBytes(sRefresh_token & vbCrLf & sAccess_token & vbCrLf & sExpires_in & vbCrLf), Nothing, DataProtectionScope.CurrentUser))
+                            httpStrava.WriteCredentials(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", sRefresh_token, sAccess_token, sExpires_in)
 
                         Catch ex As Exception
                             pRet = 304
