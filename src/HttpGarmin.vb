@@ -107,13 +107,13 @@ Public Class HttpGarmin
 
 
         Catch ex As Exception
-            ret = 121
+            ret = cnVerbindungsfehler
         End Try
 
         ' Runs after the Try, so a login form in the reply turns any earlier result, including
         ' 121, into 111.
         If sResponse.Contains("login:loginUsernameField") Then
-            ret = 111
+            ret = cnFalscheLoginDaten
         End If
 
         Return ret
@@ -156,21 +156,21 @@ Public Class HttpGarmin
         Catch ex As Exception
             If ex.Message = "Invalid login" Then
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " Garmin login failed: Invalid login " & vbCrLf, True)
-                ret = 111 'garmin login error
+                ret = cnFalscheLoginDaten 'garmin login error
             ElseIf ex.Message = "Account Locked" Then
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " Garmin login failed: Account locked " & vbCrLf, True)
-                ret = 121 'garmin anderer Fehler
+                ret = cnVerbindungsfehler 'garmin anderer Fehler
             ElseIf ex.Message = "Reset password" Then
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " Garmin login failed: Reset password " & vbCrLf, True)
-                ret = 121 'garmin anderer Fehler
+                ret = cnVerbindungsfehler 'garmin anderer Fehler
             Else
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " Garmin login failed " & vbCrLf, True)
-                ret = 121   'garmin anderer Fehler
+                ret = cnVerbindungsfehler   'garmin anderer Fehler
             End If
         End Try
 
         If sResponse.Contains("login:loginUsernameField") Then
-            ret = 111
+            ret = cnFalscheLoginDaten
         End If
 
         Return ret
@@ -238,21 +238,21 @@ Public Class HttpGarmin
             ' failure, including a locked account or a required password reset, becomes 121.
             If ex.Message = "Invalid login" Then
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " Garmin login failed: Invalid login " & vbCrLf, True)
-                ret = 111 'garmin login error
+                ret = cnFalscheLoginDaten 'garmin login error
             ElseIf ex.Message = "Account Locked" Then
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " Garmin login failed: Account locked " & vbCrLf, True)
-                ret = 121 'garmin anderer Fehler
+                ret = cnVerbindungsfehler 'garmin anderer Fehler
             ElseIf ex.Message = "Reset password" Then
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " Garmin login failed: Reset password " & vbCrLf, True)
-                ret = 121 'garmin anderer Fehler
+                ret = cnVerbindungsfehler 'garmin anderer Fehler
             Else
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " Garmin login failed " & vbCrLf, True)
-                ret = 121   'garmin anderer Fehler
+                ret = cnVerbindungsfehler   'garmin anderer Fehler
             End If
         End Try
 
         If sResponse.Contains("login:loginUsernameField") Then
-            ret = 111
+            ret = cnFalscheLoginDaten
         End If
 
         Return ret
@@ -264,7 +264,7 @@ Public Class HttpGarmin
         Dim ret As Integer = 0
         ' The upload file name is resolved against the application's own directory.
         If Not File.Exists(My.Application.Info.DirectoryPath & "\" & Uploadfile) Then
-            Return 130
+            Return cnUploaddateiNichtGefunden
         End If
 
         Dim sXMLInhalt As String
@@ -275,7 +275,7 @@ Public Class HttpGarmin
             Try
                 byteCSVFile = File.ReadAllBytes(My.Application.Info.DirectoryPath & "\" & Uploadfile)
             Catch ex As Exception
-                Return 102 'Hochladedatei nicht lesbar
+                Return cnFehlerhafteUploaddatei 'Hochladedatei nicht lesbar
             End Try
         Else
             Try
@@ -289,7 +289,7 @@ Public Class HttpGarmin
                     byteCSVFile = Text.Encoding.UTF8.GetBytes(sXMLInhalt)
                 End Using
             Catch ex As Exception
-                Return 102 'Hochladedatei nicht lesbar
+                Return cnFehlerhafteUploaddatei 'Hochladedatei nicht lesbar
             End Try
         End If
 
@@ -334,12 +334,12 @@ Public Class HttpGarmin
             ' The duplicate is detected only from the reply text, so 301 is returned even though
             ' the request itself succeeded.
             If sResponse.ToLower.Contains("duplicate activity") Then
-                ret = 301
+                ret = cnGC_AktivitaetBereitsVorhanden
             End If
         Catch ex As WebException
-            ret = 121
+            ret = cnVerbindungsfehler
         Catch ex As Exception
-            ret = 120
+            ret = cnSonstigerFehler
         End Try
 
         Return ret
@@ -358,7 +358,7 @@ Public Class HttpGarmin
             Dim srx As StreamReader = New StreamReader(responsex.GetResponseStream())
             Dim resultx As String = srx.ReadToEnd
         Catch ex As Exception
-            ret = 302
+            ret = cnLogoutFehler
         End Try
         Return ret
     End Function
