@@ -107,7 +107,7 @@ Public Class httpStrava
             If sRefresh_token = "" Then
                 ' Returns before the sign-in block, so a file without a refresh token does not
                 ' start a new sign-in here. Passing "init" deletes the file and does.
-                pRet = 118
+                pRet = cnStravaNoRefreshToken
                 Return
             End If
 
@@ -157,12 +157,12 @@ Public Class httpStrava
                 Catch ex As Exception
                     ' Does not return. The new tokens stay in memory and this instance can still
                     ' be used, but the next start reads the old file.
-                    pRet = 303
+                    pRet = cnStravaAccessTokenSpeichernFehler
                 End Try
             Else
                 ' Returns without falling back to a browser sign-in. sAccess_token keeps the value
                 ' read from the file.
-                pRet = 117
+                pRet = cnStravaTokenRefreshError
                 Return
             End If
         End If
@@ -187,7 +187,7 @@ Public Class httpStrava
                 listener.Start()
             Catch e As Exception
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " StravaInit failed " & e.Message & vbNewLine, True)
-                pRet = 113
+                pRet = cnStravaAdminRechteNotwendig
                 listener.Close()
                 Return
             End Try
@@ -208,7 +208,7 @@ Public Class httpStrava
                 If req.Url.Query.ToLower.Contains("error=access_denied") Then
                     sAntwort = "<HTML><HEAD><TITLE>Fit File Repair Tool / File Uploader</TITLE></HEAD><BODY style='font-family: Tahoma,Arial,sans-serif; font-size: 13px;'><br />&nbsp;&nbsp;Sorry, the application 'Fit File Repair Tool / File Uploader' could <strong>not registered</strong> in your Strava profile.</BODY></HTML>"
                     ShowUserMessage(sAntwort, ctx)
-                    pRet = 116
+                    pRet = cnStravaInitAccessDenied
                     Return
                 Else
                     iktext = req.Url.Query.ToLower.IndexOf("code=")
@@ -228,7 +228,7 @@ Public Class httpStrava
                             sAntwort = "<HTML><HEAD><TITLE>Fit File Repair Tool / File Uploader</TITLE></HEAD><BODY style='font-family: Tahoma,Arial,sans-serif; font-size: 13px;'><br />&nbsp;&nbsp;Thank you. The application 'Fit File Repair Tool / File Uploader' is now <strong>registered</strong> in your Strava profile.</BODY></HTML>"
                         Else
                             sAntwort = "<HTML><HEAD><TITLE>Fit File Repair Tool / File Uploader</TITLE></HEAD><BODY style='font-family: Tahoma,Arial,sans-serif; font-size: 13px;'><br />&nbsp;&nbsp;The application 'Fit File Repair Tool / File Uploader' could <strong>not registered</strong> in your Strava profile.<br>&nbsp;&nbsp;Please leave the option <strong>'Upload your activities from Fit File Repair Tool / File Uploader To Strava'</strong> checked.</BODY></HTML>"
-                            pRet = 115
+                            pRet = cnStravaInitKeinActivityWriteVergeben
                         End If
 
                         ' The browser gets its page before the exchange. ShowUserMessage holds for
@@ -241,7 +241,7 @@ Public Class httpStrava
                         ctx = Nothing
                         listener.Close()
 
-                        If pRet = 115 Then
+                        If pRet = cnStravaInitKeinActivityWriteVergeben Then
                             Return
                         End If
 
@@ -278,10 +278,10 @@ Public Class httpStrava
                             Try
                                 WriteCredentials(My.Application.Info.DirectoryPath & "\strava.cred", sRefresh_token, sAccess_token, sExpires_at)
                             Catch ex As Exception
-                                pRet = 303
+                                pRet = cnStravaAccessTokenSpeichernFehler
                             End Try
                         Else
-                            pRet = 114
+                            pRet = cnStravaAnforderungAccessTokenFehler
                         End If
                     End If
                 End If
@@ -292,7 +292,7 @@ Public Class httpStrava
                 If Not IsNothing(listener) Then
                     If listener.IsListening Then listener.Close()
                 End If
-                pRet = 114
+                pRet = cnStravaAnforderungAccessTokenFehler
             End Try
         End If
     End Sub
@@ -398,7 +398,7 @@ Public Class httpStrava
             Try
                 myUpload = IO.File.ReadAllBytes(String.Concat(My.Application.Info.DirectoryPath, "\", Uploadfile))
             Catch ex As Exception
-                Return 102
+                Return cnFehlerhafteUploaddatei
             End Try
 
             Try
@@ -471,19 +471,19 @@ Public Class httpStrava
                     ' A duplicate is recognised only by this text in the error body and gives 301.
                     ' Any other HTTP error gives 121.
                     If responseText.ToLower.Contains("duplicate of activity") Then
-                        iRet = 301
+                        iRet = cnGC_AktivitaetBereitsVorhanden
                     Else
-                        iRet = 121
+                        iRet = cnVerbindungsfehler
                     End If
                 Else
-                    iRet = 121
+                    iRet = cnVerbindungsfehler
                 End If
             Catch ex As Exception
-                iRet = 120
+                iRet = cnSonstigerFehler
             End Try
 
         Else
-            iRet = 130
+            iRet = cnUploaddateiNichtGefunden
         End If
 
         Return iRet
@@ -562,13 +562,13 @@ Public Class httpStrava
                         End With
                     Next
                 Catch ex As Exception
-                    iRet = 120
+                    iRet = cnSonstigerFehler
                 End Try
             Else
-                iRet = 131
+                iRet = cnStravaKeineAktivitaetenGefunden
             End If
         Else
-            iRet = 120
+            iRet = cnSonstigerFehler
         End If
         sw.Close()
         Return iRet
@@ -587,7 +587,7 @@ Public Class httpStrava
         Try
             System.Diagnostics.Process.Start(sUrl)
         Catch ex As Exception
-            iRet = 306
+            iRet = cnFehlerBeiBrowserstart
         End Try
 
         Return iRet
@@ -607,10 +607,10 @@ Public Class httpStrava
                     pDetailedActivity = anwortdeserialisiert
                 End If
             Else
-                iRet = 132
+                iRet = cnStravaGetActivityByIdFehler
             End If
         Catch ex As Exception
-            iRet = 132
+            iRet = cnStravaGetActivityByIdFehler
         End Try
 
         Return iRet
@@ -761,13 +761,13 @@ Public Class httpStrava
                             swStravastreams.WriteLine(sLine)
                         Next
                     Else
-                        iRet = 133
+                        iRet = cnStravaGetActivityStreamsFehler
                     End If
                 Else
-                    iRet = 133
+                    iRet = cnStravaGetActivityStreamsFehler
                 End If
             Catch ex As Exception
-                iRet = 133
+                iRet = cnStravaGetActivityStreamsFehler
             End Try
         End If
         swStravastreams.Close()
