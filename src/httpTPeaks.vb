@@ -68,7 +68,7 @@ Public Class HttpTPeaks
             '**********************************************************************************
             'Prüfen, ob Access Token aktualisiert werden muß
             If sRefresh_token = "" Then
-                pRet = 148
+                pRet = cnTPeaksNoRefreshToken
                 Exit Sub
             End If
 
@@ -103,10 +103,10 @@ Public Class HttpTPeaks
                     httpStrava.WriteCredentials(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", sRefresh_token, sAccess_token, sExpires_in)
 
                 Catch ex As Exception
-                    pRet = 304
+                    pRet = cnTPeaksAccessTokenSpeichernFehler
                 End Try
             Else
-                pRet = 147
+                pRet = cnTPeaksTokenRefreshError
                 Exit Sub
             End If
             '********************************************************************+
@@ -129,7 +129,7 @@ Public Class HttpTPeaks
                 _httpListener.Start()
             Catch ex As Exception
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " " & "TPeaksInit failed " & ex.Message & vbNewLine, True)
-                pRet = 143
+                pRet = cnTPeaksAdminRechteNotwendig
                 _httpListener.Close()
                 Exit Sub
             End Try
@@ -151,7 +151,7 @@ Public Class HttpTPeaks
                     sMessageForUser = "<HTML><HEAD><TITLE>Fit File Repair Tool</TITLE></HEAD><BODY style='font-family: Tahoma,Arial,sans-serif; font-size: 13px;'><br />" _
                         & "&nbsp;&nbsp;Sorry, the application 'Fit File Repair Tool' could <strong>not registered</strong> in your TrainingPeaks profile.</BODY></HTML>"
                     ShowUserMessage(sMessageForUser, _httpListenerContext)
-                    pRet = 146
+                    pRet = cnTPeaksInitAccessDenied
                     Exit Sub
                 End If
                 Dim idx As Integer = -1
@@ -201,10 +201,10 @@ Public Class HttpTPeaks
                             httpStrava.WriteCredentials(My.Application.Info.DirectoryPath & "\trainingpeaks.cred", sRefresh_token, sAccess_token, sExpires_in)
 
                         Catch ex As Exception
-                            pRet = 304
+                            pRet = cnTPeaksAccessTokenSpeichernFehler
                         End Try
                     Else
-                        pRet = 144
+                        pRet = cnTPeaksAnforderungAccessTokenFehler
                     End If
                 End If
 
@@ -213,7 +213,7 @@ Public Class HttpTPeaks
                 If Not IsNothing(_httpListener) AndAlso _httpListener.IsListening Then
                     _httpListener.Close()
                 End If
-                pRet = 144
+                pRet = cnTPeaksAnforderungAccessTokenFehler
             End Try
             '**************************************************
             '  Ende: Browser Anmelden + Zugriff bestätigen
@@ -235,7 +235,7 @@ Public Class HttpTPeaks
                 _webClient.UploadValuesAsync(_url, "POST", pParameter)
             Catch ex As System.Net.WebException
                 If ex.Message.Contains("(422)") Then
-                    iStatus = 301
+                    iStatus = cnGC_AktivitaetBereitsVorhanden
                 End If
             Catch ex As Exception
                 My.Computer.FileSystem.WriteAllText(Module1.sLogdatei, Now.ToString & " " & "Error in httpTPeaks.vb:GetResponseFromURL_POST: " & ex.Message & vbNewLine, True)
@@ -251,7 +251,7 @@ Public Class HttpTPeaks
             Next
         End With
         If iStatus = 0 Then
-            iStatus = 149
+            iStatus = cnTPeaksTimeout
         End If
 
         Return iStatus
@@ -271,7 +271,7 @@ Public Class HttpTPeaks
                 sResult = Encoding.Default.GetString(_byteResponse)
             Catch ex As Net.WebException
                 If ex.Message.Contains("(422)") Then
-                    pStatus = 301
+                    pStatus = cnGC_AktivitaetBereitsVorhanden
                 Else
                     pStatus = 0
                 End If
@@ -286,13 +286,13 @@ Public Class HttpTPeaks
         Dim _webClient As WebClient = DirectCast(e.UserState, WebClient)
 
         If e.Cancelled Then
-            iStatus = 120
+            iStatus = cnSonstigerFehler
         Else
             If e.Error IsNot Nothing Then
                 If e.Error.Message.Contains("(422)") Then
-                    iStatus = 301
+                    iStatus = cnGC_AktivitaetBereitsVorhanden
                 Else
-                    iStatus = 120
+                    iStatus = cnSonstigerFehler
                 End If
             Else
                 iStatus = 200
@@ -328,13 +328,13 @@ Public Class HttpTPeaks
                 byteFile = File.ReadAllBytes(My.Application.Info.DirectoryPath & "\" & Uploadfile)
             Catch ex As Exception
                 My.Computer.FileSystem.WriteAllText(Module1.sLogdatei, Now.ToString & " " & "Error in httpTPeaks.vb:fileupload File.ReadAllBytes: " & ex.Message & vbNewLine, True)
-                Return 102
+                Return cnFehlerhafteUploaddatei
             End Try
             Try
                 base64File = Convert.ToBase64String(byteFile)
             Catch ex As Exception
                 My.Computer.FileSystem.WriteAllText(Module1.sLogdatei, Now.ToString & " " & "Error in httpTPeaks.vb:fileupload Convert.ToBase64String: " & ex.Message & vbNewLine, True)
-                Return 102
+                Return cnFehlerhafteUploaddatei
             End Try
 
             _postData("UploadClient") = sClientID
@@ -343,19 +343,19 @@ Public Class HttpTPeaks
             _postData("Title") = pAktivitaetsName
             Try
                 status = GetResponseFromURL_POST_asynchron(sUploadURL, _postData, True)
-                If status = 301 Then
-                    iUploadError = 301
-                ElseIf status = 149 Then
-                    iUploadError = 149
+                If status = cnGC_AktivitaetBereitsVorhanden Then
+                    iUploadError = cnGC_AktivitaetBereitsVorhanden
+                ElseIf status = cnTPeaksTimeout Then
+                    iUploadError = cnTPeaksTimeout
                 ElseIf status <> 200 Then
-                    iUploadError = 120
+                    iUploadError = cnSonstigerFehler
                 End If
 
             Catch ex As Exception
-                iUploadError = 121
+                iUploadError = cnVerbindungsfehler
             End Try
         Else
-            iUploadError = 130
+            iUploadError = cnUploaddateiNichtGefunden
         End If
         Return iUploadError
 
