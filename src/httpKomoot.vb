@@ -56,7 +56,7 @@ Public Class HttpKomoot
                 End Try
             End Try
             If sRefresh_token = "" Then
-                pRet = 158
+                pRet = cnKomootNoRefreshToken
                 Return
             End If
             pStatus = 0
@@ -86,10 +86,10 @@ Public Class HttpKomoot
                 Try
                     httpStrava.WriteCredentials(My.Application.Info.DirectoryPath + "\komoot.cred", sRefresh_token, sAccess_token, sExpires_in)
                 Catch ex As Exception
-                    pRet = 305
+                    pRet = cnKomootAccessTokenSpeichernFehler
                 End Try
             Else
-                pRet = 157
+                pRet = cnKomootTokenRefreshError
                 Return
             End If
         End If
@@ -109,7 +109,7 @@ Public Class HttpKomoot
                 myHttpListener.Start()
             Catch exe As Exception
                 My.Computer.FileSystem.WriteAllText(sLogdatei, Now.ToString & " KomootInit failed " & exe.Message + vbNewLine, True)
-                pRet = 153
+                pRet = cnKomootAdminRechteNotwendig
                 myHttpListener.Close()
                 Return
             End Try
@@ -124,7 +124,7 @@ Public Class HttpKomoot
                 If myHttpListenerRequest.Url.Query.ToLower.Contains("error=access_denied") Then
                     sResponse = "<HTML><HEAD><TITLE>Fit File Repair Tool</TITLE></HEAD><BODY style='font-family: Tahoma,Arial,sans-serif; font-size: 13px;'><br />&nbsp;&nbsp;Sorry, the application 'Fit File Repair Tool' could <strong>not registered</strong> in your Komoot profile.</BODY></HTML>"
                     ShowUserMessage(sResponse, myHttpListenerContext)
-                    pRet = 156
+                    pRet = cnKomootInitAccessDenied
                     Return
                 End If
                 Dim iIndex As Integer = -1
@@ -168,11 +168,11 @@ Public Class HttpKomoot
                         Try
                             httpStrava.WriteCredentials(My.Application.Info.DirectoryPath + "\komoot.cred", sRefresh_token, sAccess_token, sExpires_in)
                         Catch ex As Exception
-                            pRet = 305
+                            pRet = cnKomootAccessTokenSpeichernFehler
                         End Try
 
                     Else
-                        pRet = 154
+                        pRet = cnKomootAnforderungAccessTokenFehler
                     End If
                 End If
             Catch exe As Exception
@@ -182,7 +182,7 @@ Public Class HttpKomoot
                         myHttpListener.Close()
                     End If
                 End If
-                pRet = 154
+                pRet = cnKomootAnforderungAccessTokenFehler
 
             End Try
         End If
@@ -237,7 +237,7 @@ Public Class HttpKomoot
 
         fileupload = 0
         If Not File.Exists(My.Application.Info.DirectoryPath & "\" & Uploadfile) Then
-            fileupload = 130
+            fileupload = cnUploaddateiNichtGefunden
         Else
             If Uploadfile.ToLower.EndsWith(".fit") Then
                 wc = "fit"
@@ -247,7 +247,7 @@ Public Class HttpKomoot
             Try
                 tFileContent = File.ReadAllBytes(My.Application.Info.DirectoryPath & "\" & Uploadfile)
             Catch ex As Exception
-                Return 102
+                Return cnFehlerhafteUploaddatei
             End Try
             Try
                 ServicePointManager.Expect100Continue = True
@@ -273,22 +273,22 @@ Public Class HttpKomoot
                     Dim sr = New StreamReader(Req.GetResponse().GetResponseStream())
                     responseContent = sr.ReadToEnd()
                     If DirectCast(Req.GetResponse(), HttpWebResponse).StatusCode = HttpStatusCode.Accepted Then
-                        fileupload = 301 'tour is saved in Komoot Profile
+                        fileupload = cnGC_AktivitaetBereitsVorhanden 'tour is saved in Komoot Profile
                     End If
                 End With
                 Req = Nothing
             Catch ex As WebException
                 If ex.Message.Contains("(400)") Then
-                    fileupload = 159
+                    fileupload = cnKomootBadRequest_400
                 ElseIf ex.Message.Contains("(401)") Then
-                    fileupload = 160
+                    fileupload = cnKomootUnauthorized_401
                 ElseIf ex.Message.Contains("(403)") Then
-                    fileupload = 161
+                    fileupload = cnKomootForbidden_403
                 Else
-                    fileupload = 121
+                    fileupload = cnVerbindungsfehler
                 End If
             Catch ex As Exception
-                fileupload = 120
+                fileupload = cnSonstigerFehler
             End Try
         End If
     End Function
