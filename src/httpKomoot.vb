@@ -230,7 +230,6 @@ Public Class HttpKomoot
 
         Dim tFileContent() As Byte
         Dim ms As MemoryStream
-        Dim sw As StreamWriter
         Dim wc As String = ""
         Dim responseContent As String
 
@@ -261,9 +260,7 @@ Public Class HttpKomoot
                     .KeepAlive = True
                     'stream the file contents in the POST data
                     ms = New MemoryStream
-                    sw = New StreamWriter(ms)
                     ms.Write(tFileContent, 0, tFileContent.Length)
-                    sw.Flush()
                     .ContentLength = ms.Length
                     Using stream = Req.GetRequestStream()
                         ms.WriteTo(stream)

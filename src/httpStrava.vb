@@ -48,7 +48,6 @@ Public Class httpStrava
     ''' file could not be written.
     ''' </summary>
     Sub New(ByVal pUploadfile As String, ByRef pRet As Integer)
-        Dim sBoundary As String
         Dim iRet As Integer
         Dim sJson As String = ""
         Dim loParams As New System.Collections.Specialized.NameValueCollection

@@ -140,7 +140,6 @@ Public Class HttpTPeaks
 
                 Dim _httpListenerContext As Net.HttpListenerContext
                 Dim _httpListenerRequest As System.Net.HttpListenerRequest
-                Dim _httpListenerResponse As Net.HttpListenerResponse = Nothing
                 Dim sAuthorization_Code As String = ""
                 Dim sMessageForUser As String
 
@@ -283,8 +282,6 @@ Public Class HttpTPeaks
         Return sResult
     End Function
     Sub OnUploadValuesCompleted(sender As Object, e As AsyncCompletedEventArgs)
-        Dim _webClient As WebClient = DirectCast(e.UserState, WebClient)
-
         If e.Cancelled Then
             iStatus = cnSonstigerFehler
         Else
