@@ -179,8 +179,8 @@ Public Class httpStrava
             End If
 
             Dim listener = New HttpListener()
-            ' This prefix must stay identical to the redirect_uri at 163 and the reserved URL
-            ' above, including the trailing slash.
+            ' This prefix must stay identical to the redirect_uri of the sign-in below and the
+            ' reserved URL above, including the trailing slash.
             listener.Prefixes.Add("http://localhost:32222/token_exchange_st/")
             Try
                 listener.Start()
