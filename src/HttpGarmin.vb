@@ -268,12 +268,12 @@ Public Class HttpGarmin
         End If
 
         Dim sXMLInhalt As String
-        Dim byteCSVFile As Byte()
+        Dim byteUploadFile As Byte()
 
         ' The extension test is case-insensitive, and FIT files are sent byte for byte.
         If Uploadfile.ToLower.EndsWith(".fit") Then
             Try
-                byteCSVFile = File.ReadAllBytes(My.Application.Info.DirectoryPath & "\" & Uploadfile)
+                byteUploadFile = File.ReadAllBytes(My.Application.Info.DirectoryPath & "\" & Uploadfile)
             Catch ex As Exception
                 Return cnFehlerhafteUploaddatei 'Hochladedatei nicht lesbar
             End Try
@@ -286,7 +286,7 @@ Public Class HttpGarmin
                     reader.WhitespaceHandling = WhitespaceHandling.None
                     reader.MoveToContent()
                     sXMLInhalt = reader.ReadOuterXml
-                    byteCSVFile = Text.Encoding.UTF8.GetBytes(sXMLInhalt)
+                    byteUploadFile = Text.Encoding.UTF8.GetBytes(sXMLInhalt)
                 End Using
             Catch ex As Exception
                 Return cnFehlerhafteUploaddatei 'Hochladedatei nicht lesbar
@@ -318,7 +318,7 @@ Public Class HttpGarmin
             data.Write(vbCrLf)
             data.Write(String.Format("--{0}--{1}", sBoundary, vbCrLf))
 
-            MS.Write(byteCSVFile, 0, byteCSVFile.Length)
+            MS.Write(byteUploadFile, 0, byteUploadFile.Length)
             data.Flush()
             ' Must follow the last flush, or the trailer would be missing from the length and from
             ' the sent body.
